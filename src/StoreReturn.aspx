@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="StoreReturn.aspx.vb" Inherits="StoreReturn" %>
+<%@ Page Language="VB" AutoEventWireup="false" CodeBehind="StoreReturn.aspx.vb" Inherits="StoreReturn" %>
 
 <!DOCTYPE html PUBLIC "-//W3C//DTD XHTML 1.0 Transitional//EN" "http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd">
 <html xmlns="http://www.w3.org/1999/xhtml">
@@ -116,7 +116,7 @@
     </div>
     <asp:ScriptManager ID="ScriptManager1" runat="server">
     </asp:ScriptManager>
-    <asp:UpdatePanel ID="UpdatePanel1" runat="server" style="height:100%; width:100%;">
+    <asp:UpdatePanel ID="UpdatePanel1" runat="server">
         <ContentTemplate>
             
             <div id="SummaryDiv" style="margin-top:37px; padding:3px;">

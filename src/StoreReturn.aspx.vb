@@ -418,8 +418,8 @@ Public Class StoreReturn
                 LoadStoreList()
                 LoadPageInitData()
                 initializeRepeater()
-                txtToDate.Value = Date.Now.Date.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
-                txtFromDate.Value = Date.Now.Date.AddDays(-1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+                txtToDate.Value = Date.Now.Date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+                txtFromDate.Value = Date.Now.Date.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 If Len(Request("Calfrom")) > 0 Then
                     If Request("Calfrom") = "TH" Then
                         Dim _genfun As GenFunction = New GenFunction()
@@ -1201,8 +1201,8 @@ Public Class StoreReturn
         LoadStoreList()
         ClientSideJavaScriptExecute()
         _genfun.RunScript(Me, "pageLoadBaseJquery();$('#CancelButton').hide();$('#BackButton').hide();$('#btnCancel').show();", True)
-        txtToDate.Value = Date.Now.Date.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
-        txtFromDate.Value = Date.Now.Date.AddDays(-1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+        txtToDate.Value = Date.Now.Date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        txtFromDate.Value = Date.Now.Date.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
         txtDocId.Value = ""
         selStore.SelectedIndex = 0
@@ -1276,8 +1276,8 @@ Public Class StoreReturn
         Try
             _genfun.RunScript(Me, "ChagePageView();", False)
             _genfun.RunScript(Me, "Datepicker();", False)
-            txtToDate.Value = Date.Now.Date.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
-            txtFromDate.Value = Date.Now.Date.AddDays(-1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+            txtToDate.Value = Date.Now.Date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+            txtFromDate.Value = Date.Now.Date.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
             txtDocId.Value = ""
             selStore.SelectedIndex = 0
             GetStoreRequisitionHistory()
