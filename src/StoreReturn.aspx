@@ -355,7 +355,7 @@
                                     </td>
                                     <td style="text-align:left;width:10%;">
                                         <input type="text" id="txt_MedAlias" runat="server" autocomplete="off" class="clsDictList jumpFocusToNext"
-                                            style="width: 90%;" tabindex="8" disabled="disabled" />
+                                            style="width: 90%;" tabindex="8" readonly="readonly" />
                                     </td>
                                     <td style="text-align:left;width:15%;" >
                                         <input type="text" id="txt_MedList" runat="server"  autocomplete="off" class="Mandatory clsDictList jumpFocusToNext"
@@ -365,19 +365,19 @@
                                     </td>
                                     <td style="text-align:left;width:10%;">
                                         <input type="text" id="txt_Batch" value="" runat="server" style="width: 90%; 
-                                            background-color: white; " class="jumpFocusToNext" disabled="disabled" tabindex="0" autocomplete="off" />
+                                            background-color: white; " class="jumpFocusToNext" readonly="readonly" tabindex="0" autocomplete="off" />
                                     </td>
                                     <td style="text-align:left;width:10%;">
                                         <input type="text" id="txt_IssNo" value="0" runat="server" style="width: 90%; 
-                                            background-color: white;" disabled="disabled" />
+                                            background-color: white;" readonly="readonly" />
                                     </td>
                                     <td style="text-align:right;width:10%;">
                                         <input type="text" id="txt_IssQty" value="0" runat="server" style="width: 90%; text-align:right;
-                                            background-color: white;" disabled="disabled" />
+                                            background-color: white;" readonly="readonly" />
                                     </td>
                                     <td style="text-align:right;width:10%;">
                                         <input type="text" id="txt_SRate" value="0" runat="server" style="width: 90%; text-align: right;
-                                            background-color: white;" disabled="disabled" />
+                                            background-color: white;" readonly="readonly" />
                                         <input type="hidden" id="hdnFooterPRate" runat="server" value="" />
                                     </td>
                                     <td style="text-align:right;width:10%;">

@@ -635,7 +635,7 @@ Public Class StoreReturn
 
                     amount = 0.00
 
-                    amount = dt.AsEnumerable().Sum(Function(x) CDbl(x.Field(Of String)("Qty")) * CDbl(x.Field(Of String)("Prate")))
+                    amount = dt.AsEnumerable().Sum(Function(x) CDbl(x.Field(Of String)("Qty")) * CDbl(x.Field(Of String)("SDN_AMOUNT")))
                     txtTotalAmount.Value = FormatNumber(amount, Val(hdnDecimal.Value), TriState.UseDefault, TriState.UseDefault, TriState.True)
 
 
@@ -662,7 +662,7 @@ Public Class StoreReturn
                             DirectCast(ctrl.FindControl("txt_Qty"), HtmlInputText).Value = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnQty"), HtmlInputHidden).Value
                             DirectCast(ctrl.FindControl("txt_SRate"), HtmlInputText).Value = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnSRate"), HtmlInputHidden).Value
                             DirectCast(ctrl.FindControl("txt_Batch"), HtmlInputText).Value = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnBatch"), HtmlInputHidden).Value
-                            DirectCast(ctrl.FindControl("hdnFooterPRate"), HtmlInputHidden).Value = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnSRate"), HtmlInputHidden).Value
+                            DirectCast(ctrl.FindControl("hdnFooterPRate"), HtmlInputHidden).Value = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnPrate"), HtmlInputHidden).Value
                             DirectCast(ctrl.FindControl("hdnFooterDocType"), HtmlInputHidden).Value = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnDocType"), HtmlInputHidden).Value
                             DirectCast(ctrl.FindControl("hdnFooterDocNo"), HtmlInputHidden).Value = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnDocNo"), HtmlInputHidden).Value
                             DirectCast(ctrl.FindControl("hdnFooterSSlno"), HtmlInputHidden).Value = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnSSlno"), HtmlInputHidden).Value
@@ -722,7 +722,7 @@ Public Class StoreReturn
                     RptrStoreRequestTable.DataSource = dt
                     RptrStoreRequestTable.DataBind()
 
-                    dAmount = dt.AsEnumerable().Sum(Function(x) CDbl(x.Field(Of String)("Qty")) * CDbl(x.Field(Of String)("Prate")))
+                    dAmount = dt.AsEnumerable().Sum(Function(x) CDbl(x.Field(Of String)("Qty")) * CDbl(x.Field(Of String)("SDN_AMOUNT")))
                     txtTotalAmount.Value = FormatNumber(dAmount, Val(hdnDecimal.Value), TriState.UseDefault, TriState.UseDefault, TriState.True)
 
                 Case "ClearTxt"
@@ -1139,6 +1139,12 @@ Public Class StoreReturn
         drpList = drpList + "</table>"
         Return drpList
 
+    End Function
+
+    <System.Web.Services.WebMethod()> _
+    Public Shared Function getItemList(ByVal searchText As String) As List(Of Dictionary(Of String, Object))
+        Dim dt As DataTable = New IndentBLL().GetItemList(searchText)
+        Return dt.AsEnumerable().Select(Function(r) dt.Columns.Cast(Of DataColumn)().ToDictionary(Function(c) c.ColumnName, Function(c) r(c))).ToList()
     End Function
 
     Protected Sub btnSearch_ServerClick(sender As Object, e As EventArgs) Handles btnSearch.ServerClick

@@ -90,13 +90,18 @@ Public Class Site
         Return fields
     End Function
 
-    ''' <summary>Inner text of the element with that id (or the id's end).</summary>
+    ''' <summary>Inner text of the first element with that id (the end of its id, before a row's _N).</summary>
     Public Function Text(ByVal id As String) As String
-        Return WebUtility.HtmlDecode(Regex.Match(Html, "id=""([^""]*_)?" & id & """[^>]*>([^<]*)<").Groups(2).Value).Trim()
+        Return WebUtility.HtmlDecode(Regex.Match(Html, "id=""([^""]*_)?" & id & "(_\d+)?""[^>]*>([^<]*)<").Groups(3).Value).Trim()
+    End Function
+
+    ''' <summary>Values of the inputs with that id, one a row.</summary>
+    Public Function Values(ByVal id As String) As List(Of String)
+        Return Regex.Matches(Html, "<input\b[^>]*id=""([^""]*_)?" & id & "(_\d+)?""[^>]*>").Cast(Of Match)().Select(Function(m) If(Attr(m.Value, "value"), "")).ToList()
     End Function
 
     Public Function Value(ByVal id As String) As String
-        Return Attr(Regex.Match(Html, "<input\b[^>]*id=""([^""]*_)?" & id & """[^>]*>").Value, "value")
+        Return Values(id).FirstOrDefault()
     End Function
 
     ''' <summary>Values of the options of the select with that id.</summary>
