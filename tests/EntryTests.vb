@@ -116,6 +116,7 @@ Public Class EntryTests
         Assert.Equal({"W01", "U001", "Anita Joseph", "Ravi", "Excess stock", "IT003", "000005"},
                      {saved("OUC_CODE"), saved("SM_USER"), saved("SM_REQUSER"), saved("SM_RECEIVEDBY"), saved("SMC_ENTREMARKS"), saved("IT_CODE"), saved("SI_NO")})
         Assert.Equal({190D, 10D, 2D, 80D}, {saved("SM_AMOUNT"), saved("SRI_ISSQTY"), saved("SRI_QTY"), saved("SRI_PRATE")})
+        Assert.Contains("data-code=""" & saved("SM_SLNO").ToString() & """", site.Html)
         Assert.Equal(CInt(number) + 1, CInt(site.Method("getSmNo", New With {.storeCode = "S04"})))
         site.Click("SaveButton")
         Assert.Contains("ShowError('Warning','Add Any Item')", site.Html)
