@@ -10,6 +10,10 @@
     <link rel="stylesheet" href="../jqueryui/css/cupertino/jquery-ui-1.10.0.custom.css"
         type="text/css" />
     <link rel="stylesheet" href="../CSS/jquery-DT-pagination.css" type="text/css" />
+    <link rel="stylesheet" href="../node_modules/jquery-ui/dist/themes/base/jquery-ui.min.css" type="text/css" />
+    <script src="../node_modules/jquery/dist/jquery.min.js" type="text/javascript"></script>
+    <script src="../node_modules/jquery-ui/dist/jquery-ui.min.js" type="text/javascript"></script>
+    <script src="StoreReturn.js" type="text/javascript"></script>
     <style type="text/css">
      
         #StoreListing
@@ -106,6 +110,7 @@
     </asp:UpdateProgress>
     <div id="divErrorMessage">
     </div>
+    <div class="Subhead"><span id="spHead">Store Return</span></div>
      
     
     <div id="div_userMsg" style="display: none">
@@ -464,7 +469,6 @@
                 <div class="Clear">
                 </div>
               
-            </div>
             <div id="divDisplay" runat="server" style="display: none;">
           </div>
             <div class="Subhead" style="padding-left: 15px;">
