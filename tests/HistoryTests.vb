@@ -12,14 +12,17 @@ Public Class HistoryTests
         Return key
     End Function
 
-    Private Shared Function Search(ByVal site As Site, ByVal docId As String, Optional ByVal store As String = "--All--") As String
-        Return site.Click("btnSearch", New Dictionary(Of String, String) From {{"txtDocId", docId}, {"selStore", store}})
+    Private Shared Function Search(ByVal site As Site, ByVal docId As String, Optional ByVal store As String = "--All--",
+                                   Optional ByVal fromDate As String = Nothing) As String
+        Dim fields As New Dictionary(Of String, String) From {{"txtDocId", docId}, {"selStore", store}}
+        If fromDate IsNot Nothing Then fields("txtFromDate") = fromDate
+        Return site.Click("btnSearch", fields)
     End Function
 
-    ''' <summary>Signs in and views the return of that number.</summary>
-    Private Shared Function Viewed(ByVal number As String) As Site
+    ''' <summary>Signs in and views the return of that number (searched from the given date, else from yesterday).</summary>
+    Private Shared Function Viewed(ByVal number As String, Optional ByVal fromDate As String = Nothing) As Site
         Dim site As Site = Site.SignedIn()
-        Search(site, number)
+        Search(site, number, fromDate:=fromDate)
         site.Click("ListingimgEdit")
         Return site
     End Function
@@ -95,9 +98,7 @@ Public Class HistoryTests
     <InlineData("000703", "0 DAY", "N", "Y", "Cannot Cancel,Already Issued.")>
     Public Sub DeleteIsRefused(ByVal number As String, ByVal age As String, ByVal cancel As String, ByVal issued As String, ByVal message As String)
         Saved(number, age:=age, cancel:=cancel, issued:=issued)
-        Dim site As Site = Site.SignedIn()
-        site.Click("btnSearch", New Dictionary(Of String, String) From {{"txtDocId", number}, {"txtFromDate", "01/01/2020"}})
-        site.Click("ListingimgEdit")
+        Dim site As Site = Viewed(number, "01/01/2020")
         site.Click("CancelButton")
         Assert.Contains("ShowError('Warning','" & message & "')", site.Html)
         Assert.DoesNotContain("UserMsgBox(", site.Html)
