@@ -39,7 +39,7 @@ function disableReqFromList() {
     var store = $('#hdnStoreCode').val(), locked = $('[id*=_hdnItemId]').length > 0;
     if (locked && store) $('#Sel_StoreList').val(store);
     $('#Sel_StoreList option').prop('disabled', function () { return locked && !this.selected; });
-    if (store && !$.trim($('#div_SelReqFrom').text())) $('#div_SelReqFrom').text($('#hdnRequsetFrom').val());
+    if (store && $('#hdnPageState').val() !== 'E') $('#div_SelReqFrom').text($('#hdnRequsetFrom').val());
 }
 
 function Datepicker() {
