@@ -307,11 +307,11 @@
                                     <td style="text-align:left;width:10%;" class=''  title='<%# Container.DataItem("MedAlias")%>'>
                                         <%# Container.DataItem("MedAlias")%>
                                     </td>
-                                    <td style="text-align:left;width:15%;" class='' title='<%# Container.DataItem("MedName")%>'>
-                                        <%# Container.DataItem("MedName")%>
+                                    <td style="text-align:left;width:15%;" class='' title='<%# HttpUtility.HtmlEncode(Container.DataItem("MedName"))%>'>
+                                        <%# HttpUtility.HtmlEncode(Container.DataItem("MedName"))%>
                                     </td>
-                                    <td style="text-align:left;width:10%;" class=''  title='<%# Container.DataItem("Batch")%>'>
-                                    <asp:Label ID="lblBatchRqd" runat="server" Width="100%" Text='<%# IIf(Container.DataItem("MCC_BATCHRQD") = "Y", Container.DataItem("batch"), "")%>' />
+                                    <td style="text-align:left;width:10%;" class=''  title='<%# HttpUtility.HtmlEncode(Container.DataItem("Batch"))%>'>
+                                    <asp:Label ID="lblBatchRqd" runat="server" Width="100%" Text='<%# IIf(Container.DataItem("MCC_BATCHRQD") = "Y", HttpUtility.HtmlEncode(Container.DataItem("batch")), "")%>' />
                                     </td>
                                     <td style="text-align:left;width:10%;" class='' title='<%# Container.DataItem("IssNo")%>'>
                                         <%# Container.DataItem("IssNo")%>

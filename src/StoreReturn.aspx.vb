@@ -1058,7 +1058,7 @@ Public Class StoreReturn
                     strTable = strTable + "<input type='hidden' id='hdnDocType' value='" & dt.Rows(row)("ITC_DOCTYPE") & "'/>"
                     strTable = strTable + "<input type='hidden' id='hdnDocNo' value='" & dt.Rows(row)("ITC_DOCNO") & "'/>"
                     strTable = strTable + "<input type='hidden' id='hdnBatchRgd' value='" & dt.Rows(row)("mcc_batchrqd") & "'/>"
-                    strTable = strTable + "<input type='hidden' id='hdnbatch_no' value='" & dt.Rows(row)("ITC_BATCHNO") & "'/>"
+                    strTable = strTable + "<input type='hidden' id='hdnbatch_no' value='" & HttpUtility.HtmlEncode(dt.Rows(row)("ITC_BATCHNO")) & "'/>"
                     Dim prate As Integer = IIf(IsDBNull(dt.Rows(row)("ITN_PRATE")), FormatNumber(0.0, decimalVal, TriState.UseDefault, TriState.UseDefault, TriState.False), FormatNumber(CDbl(dt.Rows(row)("ITN_PRATE")), decimalVal, TriState.UseDefault, TriState.UseDefault, TriState.False))
                     amount = IIf(IsDBNull(dt.Rows(row)("ITN_MRP")), FormatNumber(0.0, decimalVal, TriState.UseDefault, TriState.UseDefault, TriState.False), FormatNumber(CDbl(dt.Rows(row)("ITN_MRP")), decimalVal, TriState.UseDefault, TriState.UseDefault, TriState.False))
                     strTable = strTable + "<input type='hidden' id='hdnAmount' value='" & amount & "'/>"
@@ -1075,7 +1075,7 @@ Public Class StoreReturn
                         strTable = strTable + "<td></td>"
                     End If
                     If Not IsDBNull(dt.Rows(row)("MedDesc")) Then
-                        strTable = strTable + "<td>" & dt.Rows(row)("MedDesc") & " </td>"
+                        strTable = strTable + "<td>" & HttpUtility.HtmlEncode(dt.Rows(row)("MedDesc")) & " </td>"
                     Else
                         strTable = strTable + "<td></td>"
                     End If
@@ -1091,7 +1091,7 @@ Public Class StoreReturn
                         If dt.Rows(row)("mcc_batchrqd") = "N" Then
                             strTable = strTable + "No Batch </td>"
                         Else
-                            strTable = strTable & dt.Rows(row)("ITC_BATCHNO") & " </td>"
+                            strTable = strTable & HttpUtility.HtmlEncode(dt.Rows(row)("ITC_BATCHNO")) & " </td>"
                         End If
 
                     Else

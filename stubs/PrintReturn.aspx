@@ -25,7 +25,7 @@
     <h3><asp:Literal ID="Head" runat="server" /></h3>
     <asp:Repeater ID="LineList" runat="server">
         <HeaderTemplate><table border="1"><tr><th>#</th><th>Item</th><th>Batch</th><th>Issue#</th><th>Qty</th><th>Rate</th><th>Amount</th></tr></HeaderTemplate>
-        <ItemTemplate><tr><td><%# Eval("IndexSlno") %></td><td><%# Eval("MedDesc") %></td><td><%# Eval("BATCH") %></td><td><%# Eval("IssNo") %></td>
+        <ItemTemplate><tr><td><%# Eval("IndexSlno") %></td><td><%# HttpUtility.HtmlEncode(Eval("MedDesc")) %></td><td><%# HttpUtility.HtmlEncode(Eval("BATCH")) %></td><td><%# Eval("IssNo") %></td>
             <td><%# Eval("SupQty", "{0:0.###}") %></td><td><%# Eval("SDN_AMOUNT", "{0:0.00}") %></td><td><%# CDec(Eval("SupQty") * Eval("SDN_AMOUNT")).ToString("0.00") %></td></tr></ItemTemplate>
         <FooterTemplate></table></FooterTemplate>
     </asp:Repeater>

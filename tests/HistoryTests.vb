@@ -81,6 +81,22 @@ Public Class HistoryTests
     End Sub
 
     <Fact>
+    Public Sub ItemNameAndBatchShowAsTheirText()
+        Rows("INSERT INTO ITEM VALUES ('IT009', 'Povidone Iodine <Betadine> 5%', 'PVI5', 'DRG');" &
+             " INSERT INTO ITEM_BATCH (ITC_SLNO, IT_CODE, ITC_DOCTYPE, ITC_DOCNO, ITC_BATCHNO, ITN_PRATE, ITN_MRP) VALUES (9, 'IT009', 'GRN', 'G0109', 'PV<A>9', 30, 40);" &
+             " INSERT INTO STORE_ISSUE (SIC_SLNO, SI_NO, ST_CODE, OUC_CODE, SID_DATE, ITC_SLNO, SIN_QTY) VALUES (99, '000019', 'S03', 'W01', NOW(), 9, 20)")
+        Dim key As String = Saved("000625")
+        Rows("UPDATE STORE_RETURN_ITEM SET IT_CODE = 'IT009', SI_NO = '000019', ITC_SLNO = '9', SIC_SLNO = '99' WHERE SM_SLNO = @p0", key)
+        Dim site As Site = Site.SignedIn()
+        Dim issues As String = site.Method("BindItem", New With {.itemCode = "IT009", .dType = "D", .dayVal = 1})
+        Assert.Contains("<td>Povidone Iodine &lt;Betadine&gt; 5% </td>", issues)
+        Assert.Contains("value='PV&lt;A&gt;9'", issues)
+        site = Viewed("000625")
+        Assert.Equal("PV<A>9", site.Text("lblBatchRqd"))
+        Assert.DoesNotContain("<Betadine>", site.Html)
+    End Sub
+
+    <Fact>
     Public Sub DeleteAsksThenCancelsWithTheReason()
         Dim key As String = Saved("000631")
         Dim site As Site = Viewed("000631")
