@@ -701,6 +701,7 @@ Public Class StoreReturn
                         dr("IssNo") = DirectCast(repObj.Items(row).FindControl("hdnIssNo"), HtmlInputHidden).Value
                         dr("IssQty") = DirectCast(repObj.Items(row).FindControl("hdnIssQty"), HtmlInputHidden).Value
                         dr("Qty") = DirectCast(repObj.Items(row).FindControl("hdnQty"), HtmlInputHidden).Value
+                        dr("MedCatCode") = DirectCast(repObj.Items(row).FindControl("hdnMedCatCode"), HtmlInputHidden).Value
                         dr("MedCatName") = DirectCast(repObj.Items(row).FindControl("hdnMedCatName"), HtmlInputHidden).Value
                         dr("SDN_AMOUNT") = DirectCast(repObj.Items(row).FindControl("hdnSRate"), HtmlInputHidden).Value
                         dr("Prate") = DirectCast(repObj.Items(row).FindControl("hdnPrate"), HtmlInputHidden).Value
