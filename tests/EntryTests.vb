@@ -108,12 +108,12 @@ Public Class EntryTests
         Dim site As Site = Site.SignedIn()
         Dim number As String = site.Method("getSmNo", New With {.storeCode = "S04"})
         Add(site, Issue("S04", 4, "2"))
-        site.Click("SaveButton", New Dictionary(Of String, String) From {{"txtReceivedBy", "Ravi"}, {"txtRemarks", "Excess stock"}})
+        site.Click("SaveButton", New Dictionary(Of String, String) From {{"txtReceivedBy", "Ravi D'Souza"}, {"txtRemarks", "Excess stock"}})
         Assert.Contains("ShowError('Info','Data Saved Successfully')", site.Html)
         Assert.Contains("UserMsgBox('Do you want to print ?','Print Confirmation')", site.Html)
         Assert.Null(site.Value("hdnMedName"))
         Dim saved As DataRow = Rows("SELECT * FROM STORE_RETURN R JOIN STORE_RETURN_ITEM I ON I.SM_SLNO = R.SM_SLNO WHERE R.ST_CODE = 'S04' AND R.SM_NO = @p0", number).Rows.Cast(Of DataRow).Single()
-        Assert.Equal({"W01", "U001", "Anita Joseph", "Ravi", "Excess stock", "IT003", "000005"},
+        Assert.Equal({"W01", "U001", "Anita Joseph", "Ravi D'Souza", "Excess stock", "IT003", "000005"},
                      {saved("OUC_CODE"), saved("SM_USER"), saved("SM_REQUSER"), saved("SM_RECEIVEDBY"), saved("SMC_ENTREMARKS"), saved("IT_CODE"), saved("SI_NO")})
         Assert.Equal({190D, 10D, 2D, 80D}, {saved("SM_AMOUNT"), saved("SRI_ISSQTY"), saved("SRI_QTY"), saved("SRI_PRATE")})
         Assert.Contains("data-code=""" & saved("SM_SLNO").ToString() & """", site.Html)

@@ -73,14 +73,15 @@ Namespace Cylaza.Mediware.CAS.Core
                      item.SmcDoc_No, item.Itc_SlNo, item.Iss_SlNo, item.Smc_Cancel}).ExecuteNonQuery()
         End Sub
 
-        ''' <summary>Saves the return and its items in one transaction under the store's next number; the saved return, or Nothing.</summary>
+        ''' <summary>Saves the return and its items in one transaction under the store's next number; the saved return, or Nothing.
+        ''' The page hands received-by and remarks with quotes doubled as for SQL text; they are stored as typed.</summary>
         Public Function InsertReturnRequest(ByVal oReturn As StoreNewReturnDto) As StoreNewReturnDto
             Try
                 Using con As MySqlConnection = Open(), tran As MySqlTransaction = con.BeginTransaction()
                     Dim sNo As String = Command(con, tran, NextNumberSql & " FOR UPDATE", {oReturn.StoreCode}).ExecuteScalar()
                     Command(con, tran, "INSERT INTO STORE_RETURN (SM_NO, ST_CODE, OUC_CODE, SM_DATE, SM_USER, SM_REQUSER, SM_RECEIVEDBY, SMC_ENTREMARKS, SM_AMOUNT)" &
                             " VALUES (@p0, @p1, @p2, NOW(), @p3, @p4, @p5, @p6, @p7)",
-                            {sNo, oReturn.StoreCode, oReturn.outletCode, oReturn.UserCode, oReturn.StoreRetBy, oReturn.ReceivedBy, oReturn.sEntryRemarks, oReturn.StoreRetAmount}).ExecuteNonQuery()
+                            {sNo, oReturn.StoreCode, oReturn.outletCode, oReturn.UserCode, oReturn.StoreRetBy, oReturn.ReceivedBy.Replace("''", "'"), oReturn.sEntryRemarks.Replace("''", "'"), oReturn.StoreRetAmount}).ExecuteNonQuery()
                     Dim oKey As Object = Command(con, tran, "SELECT LAST_INSERT_ID()", {}).ExecuteScalar()
                     For i As Integer = 0 To oReturn.RetStoreItem.Count - 1
                         InsertItem(con, tran, oKey, oReturn.RetStoreItem(i), i + 1)
