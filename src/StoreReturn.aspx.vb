@@ -367,7 +367,7 @@ Public Class StoreReturn
                 eachItem.IssNo = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnIssNo"), HtmlInputHidden).Value
                 eachItem.IssQty = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnIssQty"), HtmlInputHidden).Value
                 eachItem.Smc_Qty = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnQty"), HtmlInputHidden).Value
-                eachItem.Itc_PRate = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnSRate"), HtmlInputHidden).Value
+                eachItem.Itc_PRate = DirectCast(RptrStoreRequestTable.Items(row).FindControl("hdnPrate"), HtmlInputHidden).Value
                 rtnReqObj.RetStoreItem.Add(eachItem)
             End If
         Next
