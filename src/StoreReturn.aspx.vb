@@ -68,18 +68,6 @@ Public Class StoreReturn
     Dim _IndentBLL As New IndentBLL
     Public InveDecimal As Integer
 
-    Protected Shadows ReadOnly Property Profile As Global.System.Web.Profile.DefaultProfile
-        Get
-            Return CType(Me.Context.Profile, Global.System.Web.Profile.DefaultProfile)
-        End Get
-    End Property
-
-    Protected Shadows ReadOnly Property ApplicationInstance() As Global.ASP.global_asax
-        Get
-            Return CType(Me.Context.ApplicationInstance, Global.ASP.global_asax)
-        End Get
-    End Property
-
 #Region "Client Side Fns After Asyn PostBack/Pageload"
     Public Sub ClientSideJavaScriptExecute()
         _genfun.RunScript(Me, "pageLoadBaseJquery();", False)
