@@ -761,23 +761,14 @@ Public Class StoreReturn
     End Sub
 
     Protected Sub RptrStoreReqHistory_ItemCommand(ByVal source As Object, ByVal e As RepeaterCommandEventArgs) Handles RptrStoreReqHistory.ItemCommand
-        Dim returnSearchCriteria As Criteria
-        Dim returnDT As DataTable
         Dim dt1 As New DataTable
-        Dim hosBLL As HospitalBLL
-        Dim hosObj As HospitalDto
         Dim settingsBLL As SettingsBLL
         Dim _StoreBLL As IndentBLL
         Dim returnHistObj As StoreNewReturnDto
         Try
             _StoreBLL = New IndentBLL
-            returnDT = New DataTable
-            dt1 = New DataTable
             returnHistObj = New StoreNewReturnDto
             settingsBLL = New SettingsBLL
-            hosObj = New HospitalDto
-            hosBLL = New HospitalBLL
-            returnSearchCriteria = New Criteria
             Select Case e.CommandName
                 Case "EditRow"
                     btnClear_ServerClick(btnClear, e)

@@ -22,7 +22,4 @@ Namespace Cylaza.Mediware.CAS.Core
         End Function
     End Class
 
-    Public Class HospitalBLL
-    End Class
-
 End Namespace

@@ -13,7 +13,4 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Property OutletStockable As Boolean
     End Class
 
-    Public Class Criteria
-    End Class
-
 End Namespace
