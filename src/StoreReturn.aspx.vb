@@ -83,7 +83,6 @@ Public Class StoreReturn
             Dim dtOutlet As New DataTable
             hdnPageState.Value = "I"
             hdnStoreCode.Value = ""
-            Dim sDocid = ""
             div_lblDocId.InnerText = "000001"
 
             hdnReqDocId.Value = "000001"
@@ -140,7 +139,6 @@ Public Class StoreReturn
         End Try
     End Sub
     Public Sub LoadStoreList()
-        Dim isCentraHospital As Boolean = True
         Dim dtClinic As New DataTable
         Dim dtStoreReader As DataTableReader
 
@@ -186,10 +184,8 @@ Public Class StoreReturn
 #Region "Store Requisition History"
 
     Public Sub GetStoreRequisitionHistory()
-        Dim storeReqBLL As New StoreRequisitionBLL()
         Dim dtStoReqList As New DataTable
         Dim storeReqHisCriteria As New StoreNewReturnDto
-        Dim storeSettings As New SettingsBLL
         Dim dFromDate As Date
         Dim sClinicCode As String
         Dim dToDate As Date
@@ -226,7 +222,6 @@ Public Class StoreReturn
 
             If Not txtDocId.Value.Trim() = "" Then
                 Dim sStoreId As String = txtDocId.Value.Trim()
-                Dim idLength As Integer = sStoreId.Length
                 storeReqHisCriteria.StoreRetSlno = sStoreId.PadLeft(6, "0"c)
             End If
 
@@ -548,7 +543,6 @@ Public Class StoreReturn
                                 dr("MedCatCode") = DirectCast(repObj.Items(row).FindControl("hdnMedCatCode"), HtmlInputHidden).Value
 
                                 dr("SDN_AMOUNT") = DirectCast(repObj.Items(row).FindControl("hdnSRate"), HtmlInputHidden).Value
-                                Dim sPRate As String = DirectCast(repObj.Items(row).FindControl("hdnPrate"), HtmlInputHidden).Value
                                 dr("Prate") = DirectCast(repObj.Items(row).FindControl("hdnPrate"), HtmlInputHidden).Value
                                 dr("DocType") = DirectCast(repObj.Items(row).FindControl("hdnDocType"), HtmlInputHidden).Value
                                 dr("DocNo") = DirectCast(repObj.Items(row).FindControl("hdnDocNo"), HtmlInputHidden).Value
@@ -595,8 +589,6 @@ Public Class StoreReturn
                         dr("Qty") = DirectCast(Objctrl.FindControl("txt_Qty"), HtmlInputText).Value
 
                         dr("SDN_AMOUNT") = DirectCast(Objctrl.FindControl("txt_SRate"), HtmlInputText).Value
-                        Dim sSRate As String = DirectCast(Objctrl.FindControl("txt_SRate"), HtmlInputText).Value
-                        Dim sFooterPrate As String = DirectCast(Objctrl.FindControl("hdnFooterPRate"), HtmlInputHidden).Value
                         dr("Prate") = DirectCast(Objctrl.FindControl("hdnFooterPRate"), HtmlInputHidden).Value
                         dr("DocType") = DirectCast(Objctrl.FindControl("hdnFooterDocType"), HtmlInputHidden).Value
                         dr("DocNo") = DirectCast(Objctrl.FindControl("hdnFooterDocNo"), HtmlInputHidden).Value
@@ -1039,7 +1031,6 @@ Public Class StoreReturn
                     strTable = strTable + "<input type='hidden' id='hdnDocNo' value='" & dt.Rows(row)("ITC_DOCNO") & "'/>"
                     strTable = strTable + "<input type='hidden' id='hdnBatchRgd' value='" & dt.Rows(row)("mcc_batchrqd") & "'/>"
                     strTable = strTable + "<input type='hidden' id='hdnbatch_no' value='" & HttpUtility.HtmlEncode(dt.Rows(row)("ITC_BATCHNO")) & "'/>"
-                    Dim prate As Integer = IIf(IsDBNull(dt.Rows(row)("ITN_PRATE")), FormatNumber(0.0, decimalVal, TriState.UseDefault, TriState.UseDefault, TriState.False), FormatNumber(CDbl(dt.Rows(row)("ITN_PRATE")), decimalVal, TriState.UseDefault, TriState.UseDefault, TriState.False))
                     amount = IIf(IsDBNull(dt.Rows(row)("ITN_MRP")), FormatNumber(0.0, decimalVal, TriState.UseDefault, TriState.UseDefault, TriState.False), FormatNumber(CDbl(dt.Rows(row)("ITN_MRP")), decimalVal, TriState.UseDefault, TriState.UseDefault, TriState.False))
                     strTable = strTable + "<input type='hidden' id='hdnAmount' value='" & amount & "'/>"
                     strTable = strTable + "</td>"
