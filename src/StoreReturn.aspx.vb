@@ -89,7 +89,7 @@ Public Class StoreReturn
             div_lblReqUser.InnerText = DirectCast(Session("UserName"), String)
             hdnReqtBy.Value = DirectCast(Session("UserName"), String)
             txtRemarks.Value = ""
-            div_lblsysdate.InnerText = New GenFunction().GetDateString(System.DateTime.Now.Date, "dd/MM/yyyy")
+            div_lblsysdate.InnerText = _genfun.GetDateString(System.DateTime.Now.Date, "dd/MM/yyyy")
             hdnOutletCode.Value = Session("IndentOutletCode").ToString
 
             dtOutlet = _IndentBLL.GetOutlets(Session("IndentOutletCode").ToString)
@@ -111,9 +111,7 @@ Public Class StoreReturn
                 If _IndentBLL.GetHospitalSettings().CentralStore Then
                     Dim sClinicCode As String = ""
                     Dim sCenrtalStoreClinic As String = ""
-                    sClinicCode = ""
                     sCenrtalStoreClinic = " AND NVL(MHC_CENTRALSTORECLINIC,'N')='Y' "
-                    dt.Clear()
                     dt = New IndentBLL().GetMultiHospitalList("", CStr(Session("HoCode")), sCenrtalStoreClinic)
                     If dt.Rows.Count > 0 Then
                         sClinicCode = IIf(IsDBNull(dt.Rows(0)("MH_CODE")), "", dt.Rows(0)("MH_CODE"))
@@ -405,7 +403,6 @@ Public Class StoreReturn
                 txtFromDate.Value = Date.Now.Date.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 If Len(Request("Calfrom")) > 0 Then
                     If Request("Calfrom") = "TH" Then
-                        Dim _genfun As GenFunction = New GenFunction()
                         _genfun.RunScript(Me, "$('#spHead').text('Item Return');", True)
                     End If
                 End If
@@ -1079,7 +1076,7 @@ Public Class StoreReturn
                         strTable = strTable + "<td></td>"
                     End If
                     If Not IsDBNull(dt.Rows(row)("Itn_MRP")) Then
-                        strTable = strTable + "<td style='text-align:right'>" + FormatNumber(CDbl(amount), decimalValInv, TriState.UseDefault, TriState.UseDefault, TriState.True) + " </td>"
+                        strTable = strTable + "<td style='text-align:right'>" + FormatNumber(amount, decimalValInv, TriState.UseDefault, TriState.UseDefault, TriState.True) + " </td>"
                     Else
                         strTable = strTable + "<td></td>"
                     End If
@@ -1121,7 +1118,6 @@ Public Class StoreReturn
     Protected Sub btnSearch_ServerClick(sender As Object, e As EventArgs) Handles btnSearch.ServerClick
         Try
             GetStoreRequisitionHistory()
-            Dim _genfun As New GenFunction
             _genfun.RunScript(Me, "ChagePageView();", False)
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " " & "Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
