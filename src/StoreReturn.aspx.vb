@@ -325,7 +325,7 @@ Public Class StoreReturn
         Return rtnReqResp
     End Function
 
-    Public Function UpdateDate() As Boolean
+    Public Function UpdateData() As Boolean
 
         Dim rtnReqObj As New StoreNewReturnDto
         Dim resp As Boolean
@@ -1125,8 +1125,8 @@ Public Class StoreReturn
     End Sub
 
     Private Function ValidatePrevData() As Boolean
-        Dim txtFrom As Date
-        Dim txtTo As Date
+        Dim dFromDate As Date
+        Dim dToDate As Date
         Try
             If txtFromDate.Value = "" Then
                 _genfun.RunScript(Me, "ShowError('Warning','Enter From Date')", False)
@@ -1140,19 +1140,19 @@ Public Class StoreReturn
                 Return False
             End If
 
-            If Not _genfun.ConvertToDate(txtFromDate.Value, txtFrom, "dd/MM/yyyy") Then
+            If Not _genfun.ConvertToDate(txtFromDate.Value, dFromDate, "dd/MM/yyyy") Then
                 _genfun.RunScript(Me, "ShowError('Warning','Error in From Date')", False)
                 txtFromDate.Focus()
                 Return False
             End If
 
-            If Not _genfun.ConvertToDate(txtToDate.Value, txtTo, "dd/MM/yyyy") Then
+            If Not _genfun.ConvertToDate(txtToDate.Value, dToDate, "dd/MM/yyyy") Then
                 _genfun.RunScript(Me, "ShowError('Warning','Error in To Date')", False)
                 txtToDate.Focus()
                 Return False
             End If
 
-            If DateDiff("d", txtFrom, txtTo) < 0 Then
+            If DateDiff("d", dFromDate, dToDate) < 0 Then
                 _genfun.RunScript(Me, "ShowError('Warning','From Date cannot be greater than To Date')", False)
                 txtFromDate.Focus()
                 Return False
